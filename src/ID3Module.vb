@@ -135,7 +135,7 @@ Public Module ID3Module
             End If
             arrFileData.Read (arrHeader,0,3)
 
-            If Not Chr(arrHeader(0)) = "I" And Not Chr(arrHeader(1)) = "D" And Not Chr(arrHeader(2)) = "3" Then
+            If Not Chr(arrHeader(0)) = "I" Or Not Chr(arrHeader(1)) = "D" Or Not Chr(arrHeader(2)) = "3" Then
 
                 arrFileData.Close()
 
@@ -188,8 +188,8 @@ Public Module ID3Module
                 Case "TPE1"
 
                     ' Here i is the last character of the ID. Bytes i+1 to i+4 hold the size, read
-                    ' here as four 7-bit groups.
-                    intTagSize = ConvertBinaryToDecimal(Mid(Convert.ToString(bytData(i+1), 2).PadLeft(8, "0"),2) & Mid(Convert.ToString(bytData(i+2), 2).PadLeft(8, "0"),2) & Mid(Convert.ToString(bytData(i+3), 2).PadLeft(8, "0"),2) & Mid(Convert.ToString(bytData(i+4), 2).PadLeft(8, "0"),2))
+                    ' here as a plain 32-bit big-endian number.
+                    intTagSize = ConvertBinaryToDecimal(Convert.ToString(bytData(i + 1), 2).PadLeft(8, "0") & Convert.ToString(bytData(i + 2), 2).PadLeft(8, "0") & Convert.ToString(bytData(i + 3), 2).PadLeft(8, "0") & Convert.ToString(bytData(i + 4), 2).PadLeft(8, "0"))
 
                     ' i+5 and i+6 are the flags, and i+7 is the first content byte. Only printable
                     ' bytes 32 to 126 are kept, so the encoding byte and nulls are dropped.
