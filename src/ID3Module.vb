@@ -835,18 +835,18 @@ Public Module ID3Module
 
             Try
 
-                ' The file is overwritten in place. Errors here and in the outer Try are silently
-                ' ignored.
+                ' The file is overwritten in place. Errors here and in the outer Try are passed on
+                ' to the caller.
                 My.Computer.FileSystem.WriteAllBytes(thisFile.FullName(), arrHeader, False)
 
                 FileClose()
 
             Catch
-
+                Throw
             End Try
 
         Catch
-
+            Throw
 
         End Try
 
