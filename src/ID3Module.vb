@@ -456,10 +456,10 @@ Public Module ID3Module
         Dim arrHeader() As Byte
         'Below are the tags in the ID3 header which identify songs as various tags. TIT2 is the name of the song. TPE1 is the artist name/group. TALB is the album name.
         'APIC is the album cover.
-        Dim strSongName as String
-        Dim strArtistName as string
-        Dim strAlbumName as String
-        Dim strAlbumArt as String
+        Dim strSizeA as String
+        Dim strSizeB as string
+        Dim strSizeC as String
+        Dim strSizeD as String
 
         Dim i As Integer
 
@@ -496,7 +496,7 @@ Public Module ID3Module
         If Not strSongTitle = "" Then
              ' The frame size is the text length plus 1 for the encoding byte, written as four
              ' plain bytes.
-             CBin(Len(strSongTitle) + 1,strSongName,strArtistName,strAlbumName,strAlbumArt)
+             CBin(Len(strSongTitle) + 1,strSizeA,strSizeB,strSizeC,strSizeD)
 
             lonStart = UBound(arrHeader) + 1
 
@@ -509,10 +509,10 @@ Public Module ID3Module
             arrHeader(lonStart + 1) = 65
             arrHeader(lonStart + 2) = 76
             arrHeader(lonStart + 3) = 66
-            arrHeader(lonStart + 4) = strSongName
-            arrHeader(lonStart + 5) = strArtistName
-            arrHeader(lonStart+ 6) = strAlbumName
-            arrHeader(lonStart + 7) = strAlbumArt
+            arrHeader(lonStart + 4) = strSizeA
+            arrHeader(lonStart + 5) = strSizeB
+            arrHeader(lonStart+ 6) = strSizeC
+            arrHeader(lonStart + 7) = strSizeD
 
             lonStart += 11
             For i = 1 to Len(strSongTitle)
@@ -529,7 +529,7 @@ Public Module ID3Module
 
 
         If Not strSongArtist = "" Then
-        CBin(Len(strSongArtist) + 1, strsongName,strArtistName,strAlbumName,strAlbumArt)
+        CBin(Len(strSongArtist) + 1, strSizeA,strSizeB,strSizeC,strSizeD)
 
         lonStart = UBound(arrHeader) + 1
 
@@ -541,11 +541,11 @@ Public Module ID3Module
             arrHeader(lonStart + 2) = 69
             arrHeader(lonStart + 3) = 49
 
-            arrHeader(lonStart + 4) = strSongName
+            arrHeader(lonStart + 4) = strSizeA
 
-            arrHeader(lonStart + 5) = strArtistName
-            arrHeader(lonStart+ 6) = strAlbumName
-            arrHeader(lonStart+ 7) = strAlbumArt
+            arrHeader(lonStart + 5) = strSizeB
+            arrHeader(lonStart+ 6) = strSizeC
+            arrHeader(lonStart+ 7) = strSizeD
 
             lonStart += 11
             For i = 1 to Len(strSongArtist)
@@ -561,7 +561,7 @@ Public Module ID3Module
         strSongAlbum = songStuff(0)
 
         If Not strSongAlbum = "" Then
-        CBin(Len(strSongAlbum) + 1, strsongName,strArtistName, strAlbumName,strAlbumArt)
+        CBin(Len(strSongAlbum) + 1, strSizeA,strSizeB, strSizeC,strSizeD)
 
         lonStart = UBound(arrHeader) + 1
 
@@ -572,11 +572,11 @@ Public Module ID3Module
             arrHeader(lonStart + 2) = 69
             arrHeader(lonStart + 3) = 50
 
-            arrHeader(lonStart + 4) = strSongName
+            arrHeader(lonStart + 4) = strSizeA
 
-            arrHeader(lonStart + 5) = strArtistName
-            arrHeader(lonStart+ 6) = strAlbumName
-            arrHeader(lonStart+ 7) = strAlbumArt
+            arrHeader(lonStart + 5) = strSizeB
+            arrHeader(lonStart+ 6) = strSizeC
+            arrHeader(lonStart+ 7) = strSizeD
 
              lonStart += 11
 
@@ -593,7 +593,7 @@ Public Module ID3Module
 
         If Not strFileName = "" Then
 
-            CBin(Len(strFileName) + 1, strsongName,strArtistName,strAlbumName,strAlbumArt)
+            CBin(Len(strFileName) + 1, strSizeA,strSizeB,strSizeC,strSizeD)
 
             lonStart = UBound(arrHeader) + 1
 
@@ -604,11 +604,11 @@ Public Module ID3Module
             arrHeader(lonStart + 2) = 84
             arrHeader(lonStart + 3) = 50
 
-            arrHeader(lonStart + 4) = strSongName
+            arrHeader(lonStart + 4) = strSizeA
 
-            arrHeader(lonStart + 5) = strArtistName
-            arrHeader(lonStart+ 6) = strAlbumName
-            arrHeader(lonStart+ 7) = strAlbumArt
+            arrHeader(lonStart + 5) = strSizeB
+            arrHeader(lonStart+ 6) = strSizeC
+            arrHeader(lonStart+ 7) = strSizeD
 
              lonStart += 11
 
@@ -652,7 +652,7 @@ Public Module ID3Module
             lonStart = UBound(arrHeader) + 1
             ' 14 = 1 encoding byte + 10 bytes of "image/jpeg" + 1 null + 1 picture type + 1 empty
             ' description terminator.
-            CBin(songStuff(3).Length + 14, strSongName, strArtistName, strAlbumName, strAlbumArt)
+            CBin(songStuff(3).Length + 14, strSizeA, strSizeB, strSizeC, strSizeD)
             ' 24 = the 10-byte frame header plus the 14 bytes counted above.
             Redim Preserve arrHeader(UBound(arrHeader) + 24 + songStuff(3).Length)
 
@@ -661,10 +661,10 @@ Public Module ID3Module
             arrHeader(lonStart + 2) = 73
             arrHeader(lonStart + 3) = 67
 
-            arrHeader(lonStart + 4) = strSongName
-            arrHeader(lonStart + 5) = strArtistName
-            arrHeader(lonStart+ 6) = strAlbumName
-            arrHeader(lonStart+ 7) = strAlbumArt
+            arrHeader(lonStart + 4) = strSizeA
+            arrHeader(lonStart + 5) = strSizeB
+            arrHeader(lonStart+ 6) = strSizeC
+            arrHeader(lonStart+ 7) = strSizeD
 
             lonStart += 11
 
@@ -700,7 +700,7 @@ Public Module ID3Module
       ' Everything after the 10-byte header, including the 2048 bytes of zero padding, counts
       ' toward the size. The low 28 bits are split into four 7-bit groups. For example, 300 is
       ' written as 0, 0, 2, 44.
-      strTagSize = CBin(arrHeader.Length - 10, strSongName, strArtistName, strAlbumName, strAlbumArt)
+      strTagSize = CBin(arrHeader.Length - 10, strSizeA, strSizeB, strSizeC, strSizeD)
 
         'Write the size of the tag
             arrHeader(6) = ConvertBinaryToDecimal("0" & Mid(strTagSize, 5, 7))
