@@ -448,7 +448,7 @@ Public Module ID3Module
     End Function
 
     ''' <summary>
-    ''' songStuff(0) is the artist, (2) the title, (3) the picture bytes and (4) a flag. The file
+    ''' songStuff(0) is the artist, (2) the album, (3) the picture bytes and (4) a flag. The file
     ''' name without its extension is also written as a frame.
     ''' </summary>
     Public sub WriteID3 (mp3FileIn as String, songStuff() as Object)
@@ -488,21 +488,21 @@ Public Module ID3Module
         arrHeader(8) = 57
         arrHeader(9) = 57
 
-        Dim strSongTitle as String
-         strSongTitle = songStuff(2)
+        Dim strAlbumName as String
+         strAlbumName = songStuff(2)
 
          Dim lonStart as Integer
 
-        If Not strSongTitle = "" Then
+        If Not strAlbumName = "" Then
              ' The frame size is the text length plus 1 for the encoding byte, written as four
              ' plain bytes.
-             CBin(Len(strSongTitle) + 1,strSizeA,strSizeB,strSizeC,strSizeD)
+             CBin(Len(strAlbumName) + 1,strSizeA,strSizeB,strSizeC,strSizeD)
 
             lonStart = UBound(arrHeader) + 1
 
         ' Each text frame takes 11 bytes before its text: a 4-byte ID, 4 size bytes, 2 flag bytes
         ' and an encoding byte left at 0.
-        ReDim Preserve arrHeader(uBound(arrHeader) + 11 + Len (strSongTitle))
+        ReDim Preserve arrHeader(uBound(arrHeader) + 11 + Len (strAlbumName))
 
 
             arrHeader(lonStart) = 84
@@ -515,9 +515,9 @@ Public Module ID3Module
             arrHeader(lonStart + 7) = strSizeD
 
             lonStart += 11
-            For i = 1 to Len(strSongTitle)
+            For i = 1 to Len(strAlbumName)
 
-                arrHeader(lonStart) = Asc(Mid(strSongTitle,i,1))
+                arrHeader(lonStart) = Asc(Mid(strAlbumName,i,1))
                 lonStart +=1
 
                 Next
@@ -556,16 +556,16 @@ Public Module ID3Module
                 Next
         End If
 
-        Dim strSongAlbum As String
+        Dim strAlbumArtist As String
 
-        strSongAlbum = songStuff(0)
+        strAlbumArtist = songStuff(0)
 
-        If Not strSongAlbum = "" Then
-        CBin(Len(strSongAlbum) + 1, strSizeA,strSizeB, strSizeC,strSizeD)
+        If Not strAlbumArtist = "" Then
+        CBin(Len(strAlbumArtist) + 1, strSizeA,strSizeB, strSizeC,strSizeD)
 
         lonStart = UBound(arrHeader) + 1
 
-        ReDim Preserve arrHeader(uBound(arrHeader) + 11 + Len(strSongAlbum))
+        ReDim Preserve arrHeader(uBound(arrHeader) + 11 + Len(strAlbumArtist))
 
             arrHeader(lonStart) = 84
             arrHeader(lonStart + 1) = 80
@@ -580,9 +580,9 @@ Public Module ID3Module
 
              lonStart += 11
 
-            For i = 1 to Len(strSongAlbum)
+            For i = 1 to Len(strAlbumArtist)
 
-                arrHeader(lonStart) = Asc(Mid(strSongAlbum,i,1))
+                arrHeader(lonStart) = Asc(Mid(strAlbumArtist,i,1))
                 lonStart +=1
 
                 Next
@@ -741,7 +741,7 @@ Public Module ID3Module
             arrHeader(lonStart + 1) = 65
             arrHeader(lonStart + 2) = 71
 
-            ' The fields hold the file name, artist and song title, each truncated to 30
+            ' The fields hold the file name, artist and album, each truncated to 30
             ' characters and zero-padded.
             lonstart +=3
 
@@ -794,23 +794,23 @@ Public Module ID3Module
 
             End If
 
-            'Song Title
-            If Not IsNothing(strSongTitle) Then
+            'Album Name
+            If Not IsNothing(strAlbumName) Then
 
-                If strSongTitle.Length > 30 Then
+                If strAlbumName.Length > 30 Then
 
-                    strSongTitle = Mid (strSongTitle,1,30)
+                    strAlbumName = Mid (strAlbumName,1,30)
 
                 End If
 
-                For i = 1 to Len(strSongTitle)
+                For i = 1 to Len(strAlbumName)
 
-                    arrHeader(lonStart) = Asc(Mid(strSongTitle, i, 1))
+                    arrHeader(lonStart) = Asc(Mid(strAlbumName, i, 1))
                     lonstart += 1
 
                 Next
 
-                lonstart += (30 - strSongTitle.Length)
+                lonstart += (30 - strAlbumName.Length)
 
             Else
 
