@@ -106,12 +106,12 @@ Public Module ID3Module
         Dim arrData(5) As Object
         Dim strTag As String
         Dim thisFile As FileInfo
-        Dim arrFileData As System.IO.FileStream = Nothing
+        Dim fs As System.IO.FileStream = Nothing
         Dim intTagSize As Integer
         Dim bytData(9) as Byte
         Dim arrheader(2) As Byte
-        Dim arrHexData() As Byte
-        Dim strHexData As String
+        Dim arrImageData() As Byte
+        Dim strDescription As String
         Dim strType As String
         Dim i As Integer
         Dim j As Integer
@@ -126,18 +126,18 @@ Public Module ID3Module
 
             If thisFile.Exists = True Then
 
-                arrFileData = System.IO.File.Open(strFileIn, IO.FileMode.Open)
+                fs = System.IO.File.Open(strFileIn, IO.FileMode.Open)
 
             Else
                 GetInfo = Nothing
 
                 Exit Function
             End If
-            arrFileData.Read (arrHeader,0,3)
+            fs.Read (arrHeader,0,3)
 
             If Not Chr(arrHeader(0)) = "I" Or Not Chr(arrHeader(1)) = "D" Or Not Chr(arrHeader(2)) = "3" Then
 
-                arrFileData.Close()
+                fs.Close()
 
                  GetInfo = Nothing
                 Exit Function
@@ -151,7 +151,7 @@ Public Module ID3Module
             bytData(2) = 51
 
             'Fill the first 10 bytes to get the size of the tag
-            arrFileData.read(bytData,3,7)
+            fs.read(bytData,3,7)
             ' The tag size is synchsafe: only the low 7 bits of each of bytes 6 to 9 count. For
             ' example, bytes 0, 0, 2, 1 give 2*128 + 1 = 257.
             intTagSize = ConvertBinaryToDecimal(mid(Convert.ToString(bytData(6), 2).PadLeft(8, "0"),2) & Mid(Convert.ToString(bytData(7), 2).PadLeft(8, "0"),2) & Mid(Convert.ToString(bytData(8), 2).PadLeft(8, "0"),2) & Mid(Convert.ToString(bytData(9), 2).PadLeft(8, "0"),2))
@@ -159,7 +159,7 @@ Public Module ID3Module
             ' The size excludes the 10-byte header, so it can be at most the file length minus 10.
             If intTagSize < 0 Or intTagSize > thisFile.Length - 10 Then
 
-                arrFileData.Close()
+                fs.Close()
 
                 GetInfo = Nothing
                 Exit Function
@@ -173,8 +173,8 @@ Public Module ID3Module
             ReDim Preserve bytData(intTagSize + 10)
 
             'Fill the rest of the bytes to make the file data byte array decoded.
-            arrFileData.Read(bytData, 10, intTagsize)
-            arrFileData.close()
+            fs.Read(bytData, 10, intTagsize)
+            fs.close()
 
             strTag = "    "
             ' Slides a 4-character window over the tag body, so a frame ID is matched wherever its
@@ -240,10 +240,10 @@ Public Module ID3Module
 
                 Case "APIC"
 
-                    Dim intHexStart as integer
+                    Dim intFrameStart as integer
 
-                    ' intHexStart is the first byte of the frame ID, where the frame begins.
-                    intHexStart = i - 3
+                    ' intFrameStart is the first byte of the frame ID, where the frame begins.
+                    intFrameStart = i - 3
 
                     intTagSize = ConvertBinaryToDecimal(Convert.ToString(bytData(i + 1), 2).PadLeft(8, "0") & Convert.ToString(bytData(i + 2), 2).PadLeft(8, "0") & Convert.ToString(bytData(i + 3), 2).PadLeft(8, "0") & Convert.ToString(bytData(i + 4), 2).PadLeft(8, "0"))
 
@@ -264,9 +264,9 @@ Public Module ID3Module
                     ' Skips the null, so j now points at the picture type byte.
                     j = j + 1
 
-                    strHexData = PicType(bytData(j))
+                    strDescription = PicType(bytData(j))
 
-                    strHexData = Nothing
+                    strDescription = Nothing
 
                     ' From here the description is collected until the image's own start bytes are
                     ' reached.
@@ -277,7 +277,7 @@ Public Module ID3Module
                         While (Not (bytData(j) = 255 And bytData(j+1) = 216))
                             If bytData(j) > 31 And bytData(j) < 127
 
-                                strHexData += Chr(bytData(j))
+                                strDescription += Chr(bytData(j))
 
                             End If
 
@@ -291,7 +291,7 @@ Public Module ID3Module
                     While (Not (bytData(j) = 137 And bytData(j+1) = 80 And bytData(j+2) = 78 And bytData(j+3)= 71))
                             If bytData(j) > 31 And bytData(j) < 127
 
-                                strHexData += Chr(bytData(j))
+                                strDescription += Chr(bytData(j))
 
                             End If
 
@@ -305,7 +305,7 @@ Public Module ID3Module
 
                     ' This is the last frame index minus j. For example, a frame at 100 with size
                     ' 50 ends at 100 + 10 + 50 - 1 = 159. With j = 120 this gives 39.
-                    lonImageLength=intTagSize - j + intHexStart + 9
+                    lonImageLength=intTagSize - j + intFrameStart + 9
 
                     ' Keeps the copy inside bytData. If the check fails, no picture is returned.
                     If lonImageLength < 0 Or lonImageLength > UBound(bytData) - j Then
@@ -314,32 +314,32 @@ Public Module ID3Module
 
                     End If
 
-                    ReDim arrHexData(lonImageLength)
+                    ReDim arrImageData(lonImageLength)
 
                     k = 0
 
                     ' The loop is inclusive, so it copies lonImageLength + 1 bytes, which fills
-                    ' arrHexData exactly.
+                    ' arrImageData exactly.
                     for j = j to j + lonImageLength 
 
-                    arrHexData(k) = bytData(j)
+                    arrImageData(k) = bytData(j)
                     k += 1
 
                     next
 
-                    arrData(3) = arrHexData
+                    arrData(3) = arrImageData
 
                 End Select
                 Next
 
-            arrFileData.Close()
+            fs.Close()
 
             GetInfo = arrData
 
         Catch ex As Exception
 
             Try
-                arrFileData.Close()
+                fs.Close()
 
             Catch
 
@@ -929,19 +929,19 @@ End Sub
 
     Try
 
-        Dim intScaleFactor as Single
+        Dim sngScaleFactor as Single
 
         If imgIn.Height > imgIn.Width then
 
-            intScaleFactor = 500 / imgIn.Height
+            sngScaleFactor = 500 / imgIn.Height
 
         Else
 
-            intScaleFactor = 500 / imgIn.Width
+            sngScaleFactor = 500 / imgIn.Width
 
         End If
 
-        ReduceLongestDimension = new Bitmap(imgIn, (imgIn.Width * intScaleFactor),(imgIn.Height * intScaleFactor))
+        ReduceLongestDimension = new Bitmap(imgIn, (imgIn.Width * sngScaleFactor),(imgIn.Height * sngScaleFactor))
 
     Catch ex As Exception
 
