@@ -715,7 +715,7 @@ Public Module ID3Module
         'Read the current mp3 file
         Dim fs As FileStream = System.IO.File.Open(thisFile.FullName(), System.IO.FileMode.Open)
 
-        fs.Read(bytesIn, 0, CType(thisFile.Length, Integer))
+        fs.Read(bytesIn, 0, thisFile.Length)
 
         fs.Close()
 
@@ -857,28 +857,28 @@ End Sub
     ''' </summary>
     Public Sub RemoveID3(ByVal mp3filein As String)
     'Removes any ID3 tags in mp3 files
-        Dim m as object
-        m = GetInfo(mp3filein)
+        Dim arrInfo as object
+        arrInfo = GetInfo(mp3filein)
         Dim thisFile As FileInfo = New FileInfo(mp3filein)
 
         Dim FileStream As FileStream = Nothing
         Dim bytesIn() as Byte
 
-        If Not IsNothing(m) Then
-            If m(5) > 0 Then
+        If Not IsNothing(arrInfo) Then
+            If arrInfo(5) > 0 Then
 
             ' This reads the 10-byte header and the tag body, which are then discarded.
-            ReDim bytesIn(m(5) + 9)
+            ReDim bytesIn(arrInfo(5) + 9)
 
             FileStream = System.IO.File.Open(thisFile.FullName(), System.IO.FileMode.Open)
 
-            FileStream.Read(bytesIn, 0, CType(m(5) + 10, Integer))
+            FileStream.Read(bytesIn, 0, arrInfo(5) + 10)
 
             ' The upper bound is length - size - 11, so the buffer holds the length - size - 10
             ' bytes that follow the tag.
-            ReDim bytesIn(CType((thisFile.Length- m(5) - 11),Int32))
+            ReDim bytesIn(thisFile.Length - arrInfo(5) - 11)
 
-            FileStream.Read(bytesIn,0, CType(thisFile.Length - m(5) - 10, Int32))
+            FileStream.Read(bytesIn,0, thisFile.Length - arrInfo(5) - 10)
 
             FileStream.close()
 
