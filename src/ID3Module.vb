@@ -720,15 +720,14 @@ Public Module ID3Module
         fs.Close()
 
         ' The new tag goes first, followed by the original audio bytes.
-        Dim s1 As Integer = arrHeader.Length
-        Dim s2 As Integer =  bytesIn.Length
+        Dim intTagLength As Integer = arrHeader.Length
 
 
         'resize the original array to accomodate the new and old data
-        Redim Preserve arrHeader(s1 + s2 - 1)
+        Redim Preserve arrHeader(intTagLength + bytesIn.Length - 1)
 
         'Join the arrays.
-        bytesIn.CopyTo(arrHeader,s1)
+        bytesIn.CopyTo(arrHeader,intTagLength)
 
         'Write additional header info at the end for file identification
         'TAG
